@@ -187,7 +187,7 @@ Public Class OBJjQListview
         ' turns the "1" or "0" back into a Boolean on load.
         str = str & CInt(item.m_itemType) & " " & item.m_bubbleCount & " " & -CInt(item.m_bubbleVisible) & " " & item.m_data_icon & " "
         str = str & GetStringToSave(m_kernel.FileToRelatifPath(item.m_branchLeft.LinkTo)) & " " & GetStringToSave(item.m_branchLeft.jQEffect)
-        str = str & " " & -CInt(item.m_imgVisible) & " " & m_kernel.FileToRelatifPath(item.m_imgSrc)
+        str = str & " " & -CInt(item.m_imgVisible) & " " & GetStringToSave(m_kernel.FileToRelatifPath(item.m_imgSrc))
         If (m_splitbutton) Then
             str = str & " " & GetStringToSave(m_kernel.FileToRelatifPath(item.m_branchRight.LinkTo)) & " " & GetStringToSave(item.m_branchRight.jQEffect)
         End If

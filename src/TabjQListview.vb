@@ -10,6 +10,7 @@ Public Class TabjQListview
 
     Public m_objwrp As LMHypKernelWrp11.CLMObject
     Public m_kernel As LMHypKernelWrp11.CLMKernel
+    Public m_jQListview As OBJjQListview
     Public lang As String
     Public slang As String
 
