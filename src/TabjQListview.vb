@@ -618,6 +618,7 @@ Public Class TabjQListview
         lf = m_jQListview.m_textFontItem
 
         Dim frm As New FormChooseFont(m_kernel)
+        m_kernel.PushUndoModifyObject(m_objwrp, False)
         frm.ChooseFontStr(lf.fontcolorStr)
 
         m_jQListview.m_textFontItem = lf
@@ -638,6 +639,7 @@ Public Class TabjQListview
         lf = m_jQListview.m_textFontCategory
 
         Dim frm As New FormChooseFont(m_kernel)
+        m_kernel.PushUndoModifyObject(m_objwrp, False)
         frm.ChooseFontStr(lf.fontcolorStr)
 
         m_jQListview.m_textFontCategory = lf
