@@ -524,6 +524,7 @@ Public Class TabjQListview
             UcItemEditor1.CommitItemsToListLisview()
 
             RefreshTextLinkInPanel(mbranch, txtLinkLeft)
+            RedrawObject()
 
         End If
         ' The form is disposed whether the dialog was accepted or not.
@@ -541,6 +542,7 @@ Public Class TabjQListview
         UcItemEditor1.CommitItemsToListLisview()
 
         RefreshTextLinkInPanel(UcItemEditor1.mis_edit.m_jQListItem.m_branchLeft, txtLinkLeft)
+        RedrawObject()
     End Sub
     ' ***************************************************************************************
     ' Link right
@@ -569,6 +571,7 @@ Public Class TabjQListview
             UcItemEditor1.CommitItemsToListLisview()
 
             RefreshTextLinkInPanel(mbranch, txtLinkRight)
+            RedrawObject()
 
         End If
         frm.Dispose()
@@ -585,6 +588,7 @@ Public Class TabjQListview
         UcItemEditor1.CommitItemsToListLisview()
 
         RefreshTextLinkInPanel(UcItemEditor1.mis_edit.m_jQListItem.m_branchRight, txtLinkRight)
+        RedrawObject()
     End Sub
 
 

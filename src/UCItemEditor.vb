@@ -1,6 +1,11 @@
 Public Class UCItemEditor
 
-    Private Declare Function ClientToScreen Lib "user32.dll" (ByVal hwnd As Integer, ByRef lpPoint As POINTAPI) As Integer
+    Private Shared Function ClientToScreen(ByVal hwnd As Integer, ByRef lpPoint As POINTAPI) As Integer
+        Dim p As Point = Control.FromHandle(New IntPtr(hwnd)).PointToScreen(New Point(lpPoint.X, lpPoint.Y))
+        lpPoint.X = p.X
+        lpPoint.Y = p.Y
+        Return 1
+    End Function
 
     Private Structure POINTAPI
         Public X As Integer

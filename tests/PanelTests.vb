@@ -1,12 +1,18 @@
 Imports System.Reflection
 
 ''' <summary>Jobs 8–9: the settings panel as ShowTabElement opens it. One class, since the panel cache and the tree root are shared.</summary>
+<Collection("panel")>
 Public Class PanelTests
     ''' <summary>The host has one kernel, and the cached panel keeps the one it was built with.</summary>
     Friend Shared ReadOnly k As CLMKernel = NewKernel()
 
     Friend Shared Function OpenPanel(ByVal o As OBJjQListview) As TabjQListview
         Dim tab As New TabPage()
+        Dim tabs As New TabControl With {.Dock = DockStyle.Fill}
+        tabs.TabPages.Add(tab)
+        Dim f As New Form With {.ClientSize = New Size(320, 700)}
+        f.Controls.Add(tabs)
+        f.Show()
         o.ShowTabElement(tab)
         Return DirectCast(tab.Controls(0), TabjQListview)
     End Function
