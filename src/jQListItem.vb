@@ -8,8 +8,8 @@ Public Class jQListItem
     Public m_bubbleCount As Integer
     Public m_bubbleVisible As Boolean
     Public m_data_icon As String
-    Public m_branchLeft As New LMHypKernelWrp11.CLMBranch
-    Public m_branchRight As New LMHypKernelWrp11.CLMBranch
+    Public m_branchLeft As LMHypKernelWrp11.CLMBranch
+    Public m_branchRight As LMHypKernelWrp11.CLMBranch
     Public m_imgVisible As Boolean
     Public m_imgSrc As String
     Private m_kernel As LMHypKernelWrp11.CLMKernel
