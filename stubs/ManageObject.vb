@@ -1,6 +1,5 @@
 ' Stand-in for the host program (the web-page designer): the object protocol that a plug-in
 ' object overrides. The host calls these members; here they do what the plug-in needs of them.
-Imports System.Text.RegularExpressions
 
 Namespace KernelManageObject
     Public Class CLMManageObject

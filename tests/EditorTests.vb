@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports MIstruct = LMjQListview.UCItemEditor.MIstruct
-
 ''' <summary>Jobs 10–11: the item tree editor and the item panel, with the pointer where a user puts it.</summary>
 <Collection("panel")>
 Public Class EditorTests
@@ -10,15 +7,15 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>Presses and releases the left button x pixels into the row.</summary>
-    Private Shared Sub ClickRow(ByVal mi As MIstruct, ByVal x As Integer)
+    Private Shared Sub ClickRow(ByVal mi As UCItemEditor.MIstruct, ByVal x As Integer)
         Cursor.Position = mi.m_panel.PointToScreen(New Point(x, 5))
         Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, 5, 0)
         Raise(mi.m_panel, "OnMouseDown", e)
         Raise(mi.m_panel, "OnMouseUp", e)
     End Sub
 
-    Private Shared Function Row(ByVal i As Integer) As MIstruct
-        Return DirectCast(MIstruct.root.children(i + 1), MIstruct)
+    Private Shared Function Row(ByVal i As Integer) As UCItemEditor.MIstruct
+        Return DirectCast(UCItemEditor.MIstruct.root.children(i + 1), UCItemEditor.MIstruct)
     End Function
 
     Private Shared Function Captions(ByVal o As OBJjQListview) As String
@@ -29,7 +26,7 @@ Public Class EditorTests
         Return String.Join(",", s)
     End Function
 
-    Private Shared Function DragOnto(ByVal target As MIstruct, ByVal id As String, ByVal method As String) As DragDropEffects
+    Private Shared Function DragOnto(ByVal target As UCItemEditor.MIstruct, ByVal id As String, ByVal method As String) As DragDropEffects
         Dim e As New DragEventArgs(New DataObject(DataFormats.Text, id), 0, 0, 0, DragDropEffects.Move, DragDropEffects.None)
         Raise(target.m_panel, method, e)
         Return e.Effect
@@ -77,11 +74,11 @@ Public Class EditorTests
         PanelTests.OpenPanel(o)
         Dim editor As UCItemEditor = Row(0).m_panel.Parent.Parent
         Dim child As New jQListItem(PanelTests.k, UCItemEditor.ITEM_TYPE.ITEM, "Child")
-        Row(0).children.Add(New MIstruct(editor, editor.panDraw, Row(0), child))
-        Row(0).children.Add(New MIstruct(editor, editor.panDraw, Row(0), Nothing))
+        Row(0).children.Add(New UCItemEditor.MIstruct(editor, editor.panDraw, Row(0), child))
+        Row(0).children.Add(New UCItemEditor.MIstruct(editor, editor.panDraw, Row(0), Nothing))
         editor.CommitItemsToListLisview()
         Assert.Equal("Category1,Child,Item1,Item2", Captions(o))
-        Assert.Equal(DragDropEffects.None, DragOnto(DirectCast(Row(0).children(1), MIstruct), "Category1", "OnDragEnter"))
+        Assert.Equal(DragDropEffects.None, DragOnto(DirectCast(Row(0).children(1), UCItemEditor.MIstruct), "Category1", "OnDragEnter"))
         Assert.Equal(DragDropEffects.None, DragOnto(Row(0), "Category1", "OnDragEnter"))
     End Sub
 

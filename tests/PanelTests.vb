@@ -1,6 +1,4 @@
-Imports System.Reflection
-
-''' <summary>Jobs 8–9: the settings panel as ShowTabElement opens it. One class, since the panel cache and the tree root are shared.</summary>
+''' <summary>Jobs 8–9: the settings panel as ShowTabElement opens it. The panel tests run in one collection, since the panel cache and the tree root are shared.</summary>
 <Collection("panel")>
 Public Class PanelTests
     ''' <summary>The host has one kernel, and the cached panel keeps the one it was built with.</summary>
