@@ -31,12 +31,10 @@ Namespace LMWebCreatorKernelRes11
         ''' </summary>
         Public Function OptimiseFileCompare(ByVal kernel As LMHypKernelWrp11.CLMKernel, ByVal filename As String, ByVal tmpFile As String) As String
             If IO.File.Exists(tmpFile) Then
-                If IO.File.Exists(filename) AndAlso IO.File.ReadAllBytes(filename).SequenceEqual(IO.File.ReadAllBytes(tmpFile)) Then
-                    IO.File.Delete(tmpFile)
-                Else
+                If Not (IO.File.Exists(filename) AndAlso IO.File.ReadAllBytes(filename).SequenceEqual(IO.File.ReadAllBytes(tmpFile))) Then
                     IO.File.Copy(tmpFile, filename, True)
-                    IO.File.Delete(tmpFile)
                 End If
+                IO.File.Delete(tmpFile)
             End If
             Return kernel.FileToRelatifPathWeb(filename)
         End Function
