@@ -12,10 +12,8 @@ Public Class jQListItem
     Public m_branchRight As LMHypKernelWrp11.CLMBranch
     Public m_imgVisible As Boolean
     Public m_imgSrc As String
-    Private m_kernel As LMHypKernelWrp11.CLMKernel
 
     Public Sub New(ByVal kernel As LMHypKernelWrp11.CLMKernel)
-        m_kernel = kernel
         Init()
     End Sub
 

@@ -41,7 +41,8 @@ Namespace LMHypKernelWrp11
         End Function
 
         Public Function FileToRelatifPath(ByVal path As String) As String
-            If IsFilePath(path) AndAlso path.StartsWith(PageFolder()) Then Return path.Substring(PageFolder().Length)
+            Dim folder As String = PageFolder()
+            If IsFilePath(path) AndAlso path.StartsWith(folder) Then Return path.Substring(folder.Length)
             Return path
         End Function
 
