@@ -95,7 +95,7 @@ Public Class OBJjQListview
         item.m_bubbleCount = CInt(strsplit(3))
         item.m_bubbleVisible = CBool(strsplit(4))
         item.m_data_icon = strsplit(5)
-        item.m_branchLeft.LinkTo = GetStringFromLoad(m_kernel.FileToAbsolutePath(strsplit(6)))
+        item.m_branchLeft.LinkTo = m_kernel.FileToAbsolutePath(GetStringFromLoad(strsplit(6)))
         item.m_branchLeft.jQEffect = GetStringFromLoad(strsplit(7))
         Dim idx As Integer = 8
         If (m_kernel.GetCurPageVersion() >= m_kernel.VersionStringToDouble("9.0.0.21")) Then
@@ -110,7 +110,7 @@ Public Class OBJjQListview
         ' Depends on m_splitbutton having been read before the items. Load reads the flag line
         ' first, so that order must be kept.
         If m_splitbutton Then
-            item.m_branchRight.LinkTo = GetStringFromLoad(m_kernel.FileToAbsolutePath(strsplit(idx)))
+            item.m_branchRight.LinkTo = m_kernel.FileToAbsolutePath(GetStringFromLoad(strsplit(idx)))
             item.m_branchRight.jQEffect = GetStringFromLoad(strsplit(idx + 1))
         End If
     End Sub
@@ -229,6 +229,7 @@ Public Class OBJjQListview
         strCSSObj = MyBase.updateStrCSSObj(strCSSObj, props, Nothing)
 
         fio.WriteString(strCSSObj & BuildCSSString())
+        Return True
     End Function
 
     ''' <summary>
@@ -313,7 +314,9 @@ Public Class OBJjQListview
         cssFontFamilly = "font-family: """ & textFont.lfFaceName.Replace("~", " ") & """;"
 
 
-        cssFontSize = "font-size: " & textFont.CreateFont.Size & "px !important;"
+        Using f As Font = textFont.CreateFont
+            cssFontSize = "font-size: " & f.Size & "px !important;"
+        End Using
 
         cssStr = cssSet & " { " & cssTxtButton & vbCrLf & cssFontWeight & vbCrLf & cssFontFamilly & vbCrLf & cssFontSize & vbCrLf & "}"
         cssStr = cssStr & "#" & ObjectName & " " & cssClass & "{" & cssBGGradiant & vbCrLf & cssGradient & "}"
@@ -511,8 +514,8 @@ Public Class OBJjQListview
                 End If
                 If (item.m_bubbleVisible) Then
                     lsthead = lsthead & "<span class=""ui-li-count"""
-                    If (m_themeBubbleCategorie <> "None") Then
-                        lsthead = lsthead & " data-count-theme=""" & m_themeBubbleCategorie & """"
+                    If (m_themeBubbleItem <> "None") Then
+                        lsthead = lsthead & " data-count-theme=""" & m_themeBubbleItem & """"
                     End If
                     lsthead = lsthead & ">" & item.m_bubbleCount & "</span>"
                 End If
@@ -623,18 +626,16 @@ Public Class OBJjQListview
             cpy.m_bubbleCount = tii.m_bubbleCount
             cpy.m_bubbleVisible = tii.m_bubbleVisible
             cpy.m_data_icon = tii.m_data_icon
-            cpy.m_branchLeft.LinkTo = tii.m_branchLeft.LinkTo
-            cpy.m_branchLeft.jQEffect = tii.m_branchLeft.jQEffect
-            cpy.m_branchRight.LinkTo = tii.m_branchRight.LinkTo
-            cpy.m_branchRight.jQEffect = tii.m_branchRight.jQEffect
+            tii.m_branchLeft.CopyTo(cpy.m_branchLeft)
+            tii.m_branchRight.CopyTo(cpy.m_branchRight)
             cpy.m_imgVisible = tii.m_imgVisible
             cpy.m_imgSrc = tii.m_imgSrc
             m_items.Add(cpy)
         Next
         m_ColorItem = ti.m_ColorItem
         m_ColorCategory = ti.m_ColorCategory
-        m_textFontItem = ti.m_textFontItem
-        m_textFontCategory = ti.m_textFontCategory
+        m_textFontItem.fontcolorStr = ti.m_textFontItem.fontcolorStr
+        m_textFontCategory.fontcolorStr = ti.m_textFontCategory.fontcolorStr
     End Sub
 
     Overrides Sub GetDefaultWH(ByRef w As Integer, ByRef h As Integer)

@@ -158,7 +158,7 @@ Public Class TabjQListview
 
             UcItemEditor1.ReajustScrollbars()
 
-            panScroller.AutoScrollPosition = pt
+            panScroller.AutoScrollPosition = New Point(-pt.X, -pt.Y)
         Catch ex As Exception
 
         End Try
@@ -264,6 +264,7 @@ Public Class TabjQListview
 
     Private Sub txtSearchQ_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtSearchQ.LostFocus
         If Not m_blnInitDone Then Exit Sub
+        If m_jQListview.m_searchQ = txtSearchQ.Text Then Exit Sub
 
         m_kernel.PushUndoModifyObject(m_objwrp, False)
         m_jQListview.m_searchQ = txtSearchQ.Text
@@ -414,7 +415,11 @@ Public Class TabjQListview
         If UcItemEditor1.mis_edit Is Nothing Then Exit Sub
 
         ' CInt rounds a decimal entry to the nearest integer, so "3.7" is stored as 4. Text that
-        ' is not a number raises an exception at this line.
+        ' is not a number is replaced by the item's count.
+        If Not IsNumeric(txtBubbleCount.Text) Then
+            txtBubbleCount.Text = UcItemEditor1.mis_edit.m_jQListItem.m_bubbleCount.ToString
+            Exit Sub
+        End If
         If UcItemEditor1.mis_edit.m_jQListItem.m_bubbleCount = CInt(txtBubbleCount.Text) Then Exit Sub
 
         m_kernel.PushUndoModifyObject(m_objwrp, False)
@@ -456,9 +461,9 @@ Public Class TabjQListview
 
         If IsExternalLink(b.LinkTo) Then tb.Text = b.LinkTo
 
-        If UCase$(Mid$(b.LinkTo, Len(b.LinkTo) - 3, 3)) = "PAG" Then tb.Text = b.LinkTo
-        If UCase$(Mid$(b.LinkTo, Len(b.LinkTo) - 3, 3)) = "EXE" Then tb.Text = b.LinkTo
-        If UCase$(Mid$(b.LinkTo, Len(b.LinkTo) - 3, 3)) = "COM" Then tb.Text = b.LinkTo
+        If UCase$(b.LinkTo).EndsWith("PAG") Then tb.Text = b.LinkTo
+        If UCase$(b.LinkTo).EndsWith("EXE") Then tb.Text = b.LinkTo
+        If UCase$(b.LinkTo).EndsWith("COM") Then tb.Text = b.LinkTo
 
         ' Gadget links are shown by label. The label is looked up by GadgetID in the kernel's
         ' gadget list. If no ID matches, n stays Nothing and the box reads "GADGET : " alone.

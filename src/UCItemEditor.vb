@@ -255,7 +255,7 @@ Public Class UCItemEditor
             ' copy, even when it moves within the same parent.
             Dim movingItem As MIstruct = CutItem(root, e.Data.GetData(DataFormats.Text))
             If movingItem Is Nothing Then
-                MsgBox("TODO: Item is nothing???")
+                Exit Sub
             ElseIf movingItem.m_itemID <> e.Data.GetData(DataFormats.Text) Then
                 MsgBox("TODO: Item does not match??? expected: " + m_itemID + " but got: " + e.Data.GetData(DataFormats.Text))
             End If
@@ -387,7 +387,7 @@ Public Class UCItemEditor
             p.X = m_panel.Width / 2
             p.Y = 0
             ClientToScreen(m_panel.Handle.ToInt32, p)
-            If MousePosition.X <= p.X And MousePosition.X >= 0 And MousePosition.Y >= p.Y And MousePosition.Y <= p.Y + m_panel.Height Then
+            If MousePosition.X <= p.X And MousePosition.X >= p.X - m_panel.Width / 2 And MousePosition.Y >= p.Y And MousePosition.Y <= p.Y + m_panel.Height Then
                 Return True
             Else
                 Return False
@@ -396,17 +396,14 @@ Public Class UCItemEditor
 
         ''' <summary>
         ''' Returns True when the pointer is in the 18-pixel strip at the right edge, over the full
-        ''' height. Each True result also pushes an undo snapshot, and m_panel_Paint calls this too.
+        ''' height. m_panel_Paint calls this too.
         ''' </summary>
         Private Function InsideDeleteButton() As Boolean
             Dim p As New POINTAPI
             p.X = m_panel.Width - 18
             p.Y = 0
             ClientToScreen(m_panel.Handle.ToInt32, p)
-            Dim kern As LMHypKernelWrp11.CLMKernel = Nothing
             If MousePosition.X >= p.X And MousePosition.X <= p.X + 18 And MousePosition.Y >= p.Y And MousePosition.Y <= p.Y + m_panel.Height Then
-                m_editor.m_jQListview.m_objectwrp.GetKernel(kern)
-                kern.PushUndoModifyObject(m_editor.m_jQListview.m_objectwrp, False)
                 Return True
             Else
                 Return False
@@ -433,6 +430,7 @@ Public Class UCItemEditor
                 Dim d As DataObject
                 d = New DataObject()
                 d.SetData(DataFormats.Text, False, m_itemID)
+                mouseDown = False
                 m_panel.DoDragDrop(d, DragDropEffects.Move)
             End If
 
@@ -443,9 +441,11 @@ Public Class UCItemEditor
 
             Dim lmi As MIstruct = m_editor.mis_edit
             mouseDown = False
-            ' And evaluates both sides, so InsideDeleteButton runs even for the placeholder; each
-            ' True result pushes an undo snapshot before any deletion happens.
+            ' An undo snapshot is pushed before the deletion happens.
             If Not bidon And InsideDeleteButton() Then
+                Dim kern As LMHypKernelWrp11.CLMKernel = Nothing
+                m_editor.m_jQListview.m_objectwrp.GetKernel(kern)
+                kern.PushUndoModifyObject(m_editor.m_jQListview.m_objectwrp, False)
                 For i = 1 To parent.children.Count
                     b = parent.children(i)
                     If b Is Me Then
@@ -583,11 +583,13 @@ Public Class UCItemEditor
                     Dim lgb As Drawing2D.LinearGradientBrush
                     lgb = New System.Drawing.Drawing2D.LinearGradientBrush(New Point(0, 0), New Point(0, m_panel.Height), Color.FromArgb(255, 255, 255), Color.FromArgb(220, 220, 220))
                     g.FillRectangle(lgb, 0, 0, m_panel.Width, m_panel.Height)
+                    lgb.Dispose()
 
                 Case UCItemEditor.ITEM_TYPE.CATEGORY
                     Dim lgb As Drawing2D.LinearGradientBrush
                     lgb = New System.Drawing.Drawing2D.LinearGradientBrush(New Point(0, 0), New Point(0, m_panel.Height), Color.FromArgb(110, 171, 212), Color.FromArgb(76, 127, 177))
                     g.FillRectangle(lgb, 0, 0, m_panel.Width, m_panel.Height)
+                    lgb.Dispose()
             End Select
 
             brc = SystemBrushes.Highlight

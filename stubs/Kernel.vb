@@ -32,7 +32,7 @@ Namespace LMHypKernelWrp11
         End Function
 
         Private Shared Function IsFilePath(ByVal path As String) As Boolean
-            Return path <> "" And path <> "NULL" And Not path.Contains(":") And Not path.StartsWith("#") And Not path.StartsWith("www.")
+            Return path <> "" And Not path.Contains(":") And Not path.StartsWith("#") And Not path.StartsWith("www.")
         End Function
 
         Public Function FileToAbsolutePath(ByVal path As String) As String

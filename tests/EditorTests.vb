@@ -46,6 +46,8 @@ Public Class EditorTests
         Assert.Equal(DragDropEffects.Move, DragOnto(Row(0), "Category2", "OnDragEnter"))
         DragOnto(Row(0), "Category2", "OnDragDrop")
         Assert.Equal("Category,Category1,Item2,Item", Captions(o))
+        DragOnto(Row(0), "text from another program", "OnDragDrop")
+        Assert.Equal("Category,Category1,Item2,Item", Captions(o))
     End Sub
 
     <Fact>
@@ -61,6 +63,9 @@ Public Class EditorTests
         p.CheckBubbleVisible.Checked = True
         p.txtBubbleCount.Text = "7"
         PanelTests.PressKey(p.txtBubbleCount, Keys.Enter)
+        p.txtBubbleCount.Text = ""
+        PanelTests.PressKey(p.txtBubbleCount, Keys.Enter)
+        Assert.Equal("7", p.txtBubbleCount.Text)
         p.butLinkLeftDelete.PerformClick()
         Dim li As jQListItem = o.GetListItem(1)
         Assert.Equal({"First row", "True", "7", ""}, {li.m_caption, CStr(li.m_bubbleVisible), CStr(li.m_bubbleCount), li.m_branchLeft.LinkTo})
@@ -87,6 +92,7 @@ Public Class EditorTests
         PanelTests.k.Gadgets(5) = "Map"
         Dim o As OBJjQListview = NewList(PanelTests.k)
         o.GetListItem(1).m_branchLeft.LinkTo = "mailto:a@b.c"
+        o.GetListItem(1).m_branchRight.LinkTo = "#"
         o.GetListItem(2).m_branchLeft.LinkTo = "/site/org_menu.PAG"
         o.GetListItem(2).m_branchLeft.Parameter = "#anchor_58"
         o.m_splitbutton = True
@@ -94,7 +100,7 @@ Public Class EditorTests
         o.GetListItem(2).m_branchRight.GadgetID = 5
         Dim p As TabjQListview = PanelTests.OpenPanel(o)
         ClickRow(Row(1), 10)
-        Assert.Equal("mailto:a@b.c", p.txtLinkLeft.Text)
+        Assert.Equal({"mailto:a@b.c", "#"}, {p.txtLinkLeft.Text, p.txtLinkRight.Text})
         ClickRow(Row(2), 10)
         Assert.Equal({"/site/org_menu.PAG#anchor_58", "GADGET : Map"}, {p.txtLinkLeft.Text, p.txtLinkRight.Text})
         Assert.True(p.PanelSplit.Visible)

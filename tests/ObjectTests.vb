@@ -60,6 +60,7 @@ Public Class ObjectTests
         Dim r As jQListItem = l.GetListItem(1)
         Assert.Equal({"First item", "12", "True", "star", li.m_branchLeft.LinkTo, "slide", "mailto:a@b.c", "True", li.m_imgSrc},
                      {r.m_caption, CStr(r.m_bubbleCount), CStr(r.m_bubbleVisible), r.m_data_icon, r.m_branchLeft.LinkTo, r.m_branchLeft.jQEffect, r.m_branchRight.LinkTo, CStr(r.m_imgVisible), r.m_imgSrc})
+        Assert.Equal({"", ""}, {l.GetListItem(2).m_branchLeft.LinkTo, l.GetListItem(2).m_branchRight.LinkTo})
         Dim line As String = Nothing
         Dim fio As New KernFileIO.KernFileIO()
         o.Save(fio)
@@ -122,6 +123,7 @@ Public Class ObjectTests
         o.m_searchQ = "Find"
         o.m_auto_bubbles = True
         o.m_splitbutton = True
+        o.m_themeBubbleItem = "e"
         o.m_textFontItem.lfItalic = 1
         Dim li As jQListItem = o.GetListItem(1)
         li.m_branchLeft.LinkTo = "/site/next.pag"
@@ -133,7 +135,7 @@ Public Class ObjectTests
         Dim html As String = ExportHTML(o)
         Assert.StartsWith("<ol id=""list1"" data-role=""listview"" data-theme=""list1"" data-dividertheme=""b"" data-inset=""true"" data-filter=""true"" data-filter-placeholder = ""Find"">", html)
         Assert.Contains("<li data-theme=""list1"" data-role=""list-divider"" class = """">Category1<span class=""ui-li-count"">2</span></li>", html)
-        Assert.Contains("<li data-icon=""star"" class = "" text-italic "">" & "<a href=""next.html"" data-transition=""pop"">Item1<span class=""ui-li-count"">4</span></a><a href=""tel:123"" data-transition=""""></a></li>", html)
+        Assert.Contains("<li data-icon=""star"" class = "" text-italic "">" & "<a href=""next.html"" data-transition=""pop"">Item1<span class=""ui-li-count"" data-count-theme=""e"">4</span></a><a href=""tel:123"" data-transition=""""></a></li>", html)
         Assert.Contains("<li data-icon=""false"" class = "" text-italic ""><a href=''>Item2</a></li>", html)
         Assert.EndsWith("</ol>" & vbCrLf, html)
     End Sub
@@ -211,10 +213,13 @@ Public Class ObjectTests
         o.m_searchQ = "q"
         o.m_ColorCategory = "GlobalRollover"
         o.GetListItem(1).m_branchLeft.LinkTo = "http://x.org"
+        o.GetListItem(1).m_branchLeft.Parameter = "#anchor_1"
         Dim c As OBJjQListview = NewList(k, "list2")
         c.CopyFrom(o)
         Assert.True(c.m_splitbutton)
-        Assert.Equal({"q", "GlobalRollover", "http://x.org"}, {c.m_searchQ, c.m_ColorCategory, c.GetListItem(1).m_branchLeft.LinkTo})
+        Assert.Equal({"q", "GlobalRollover", "http://x.org", "#anchor_1"}, {c.m_searchQ, c.m_ColorCategory, c.GetListItem(1).m_branchLeft.LinkTo, c.GetListItem(1).m_branchLeft.Parameter})
+        c.m_textFontItem.fontcolorStr = "Times -20 700 0 0 1 2 3"
+        Assert.Equal("Arial -16 400 0 0 255 255 255", o.m_textFontItem.fontcolorStr)
         c.GetListItem(1).m_caption = "changed"
         c.GetListItem(1).m_branchLeft.LinkTo = "changed"
         Assert.Equal({"Item1", "http://x.org"}, {o.GetListItem(1).m_caption, o.GetListItem(1).m_branchLeft.LinkTo})
