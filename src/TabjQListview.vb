@@ -94,6 +94,7 @@ Public Class TabjQListview
     Public Sub Reset(ByVal objmanage As OBJjQListview, ByVal obj As LMHypKernelWrp11.CLMObject)
 
         m_blnInitDone = False
+        panProps.Enabled = False
 
         m_jQListview = objmanage
         m_objwrp = obj

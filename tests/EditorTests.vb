@@ -7,7 +7,7 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>Presses and releases the left button x pixels into the row.</summary>
-    Private Shared Sub ClickRow(ByVal mi As UCItemEditor.MIstruct, ByVal x As Integer)
+    Friend Shared Sub ClickRow(ByVal mi As UCItemEditor.MIstruct, ByVal x As Integer)
         Cursor.Position = mi.m_panel.PointToScreen(New Point(x, 5))
         Dim e As New MouseEventArgs(MouseButtons.Left, 1, x, 5, 0)
         Raise(mi.m_panel, "OnMouseDown", e)

@@ -38,6 +38,8 @@ Public Class PanelTests
     Public Sub TheCachedPanelIsResetForTheNextObject()
         Dim first As OBJjQListview = NewList(k)
         Dim p As TabjQListview = OpenPanel(first)
+        EditorTests.ClickRow(DirectCast(UCItemEditor.MIstruct.root.children(2), UCItemEditor.MIstruct), 10)
+        Assert.True(p.panProps.Enabled)
         Dim second As OBJjQListview = NewList(k, "list2")
         second.RemoveListItem(0)
         second.m_auto_categorie = True
@@ -48,6 +50,7 @@ Public Class PanelTests
         Next
         Assert.Equal({"Item1", "Item2", ""}, rows)
         Assert.True(p.CheckAutoCats.Checked)
+        Assert.False(p.panProps.Enabled)
         p.CheckNumberedItems.Checked = True
         Assert.True(second.m_numberedItems)
         Assert.False(first.m_numberedItems)
