@@ -391,8 +391,6 @@ Public Class OBJjQListview
                 Else
                     Dim retValType As Integer = m_kernel.GetExportName(imgSrc, retval)
                     If (retValType <> 0 And retValType <> 1) Then
-                        retval = retval
-
                         fi = New IO.FileInfo(retval)
                         ' The target folder is created first; CreateDirectory does nothing if it
                         ' already exists.

@@ -433,7 +433,7 @@ Public Class TabjQListview
     End Sub
 
 
-    Private Sub ComboIcon_SelectedIndexChanged(ByVal value As String) Handles UCjQueryIcon1.IconChanged
+    Private Sub UCjQueryIcon1_IconChanged(ByVal value As String) Handles UCjQueryIcon1.IconChanged
 
         If UcItemEditor1.mis_edit Is Nothing Then Exit Sub
 
@@ -538,7 +538,7 @@ Public Class TabjQListview
         frm = Nothing
     End Sub
 
-    Private Sub butLinkDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butLinkLeftDelete.Click
+    Private Sub butLinkLeftDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butLinkLeftDelete.Click
         If UcItemEditor1.mis_edit Is Nothing Then Exit Sub
 
         m_kernel.PushUndoModifyObject(m_objwrp, False)
@@ -590,7 +590,6 @@ Public Class TabjQListview
         m_kernel.PushUndoModifyObject(m_objwrp, False)
 
         UcItemEditor1.mis_edit.m_jQListItem.m_branchRight.LinkTo = ""
-        UcItemEditor1.mis_edit.m_jQListItem.m_branchRight.CopyTo(UcItemEditor1.mis_edit.m_jQListItem.m_branchRight)
         UcItemEditor1.CommitItemsToListLisview()
 
         RefreshTextLinkInPanel(UcItemEditor1.mis_edit.m_jQListItem.m_branchRight, txtLinkRight)
@@ -623,15 +622,11 @@ Public Class TabjQListview
     End Sub
 
     Private Sub ButPrjH1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButPrjH1.Click
-        Dim lf As New LMUtilRes11.CLogFont("", 0, 0)
-
-        lf = m_jQListview.m_textFontItem
+        Dim lf As LMUtilRes11.CLogFont = m_jQListview.m_textFontItem
 
         Dim frm As New FormChooseFont(m_kernel)
         m_kernel.PushUndoModifyObject(m_objwrp, False)
         frm.ChooseFontStr(lf.fontcolorStr)
-
-        m_jQListview.m_textFontItem = lf
 
         ' Crée le canvas
         m_kernel.ReflectPropertyChange(m_objwrp.objectname)
@@ -644,15 +639,11 @@ Public Class TabjQListview
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim lf As New LMUtilRes11.CLogFont("", 0, 0)
-
-        lf = m_jQListview.m_textFontCategory
+        Dim lf As LMUtilRes11.CLogFont = m_jQListview.m_textFontCategory
 
         Dim frm As New FormChooseFont(m_kernel)
         m_kernel.PushUndoModifyObject(m_objwrp, False)
         frm.ChooseFontStr(lf.fontcolorStr)
-
-        m_jQListview.m_textFontCategory = lf
 
         ' Crée le canvas
         m_kernel.ReflectPropertyChange(m_objwrp.objectname)

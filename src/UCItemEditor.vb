@@ -105,12 +105,12 @@ Public Class UCItemEditor
         ''' The hovered node repaints on the first move and whenever the pointer crosses into the
         ''' other half.
         ''' </summary>
-        Function BidonMouseMove()
+        Sub BidonMouseMove()
             If IsInLeftSection() Then
-                If lastMousePos Then
+                If lastMousePos <> 0 Then
                     m_editor.mis_over.Invalidate()
                 End If
-                lastMousePos = False
+                lastMousePos = 0
             Else
                 If lastMousePos <> 1 Then
                     m_editor.mis_over.Invalidate()
@@ -119,7 +119,7 @@ Public Class UCItemEditor
             End If
 
 
-        End Function
+        End Sub
 
         ''' <summary>
         ''' With base name B where B1 and B2 already exist anywhere in the tree, the result is B3.
@@ -719,12 +719,7 @@ Public Class UCItemEditor
     ''' </summary>
     Public Sub Init(ByVal menu As OBJjQListview, ByVal container As Panel)
         m_jQListview = menu
-        Dim listitemCount As Integer
-        Dim i As Integer
-        Dim a As Integer
         m_container = container
-        listitemCount = 0
-        a = m_jQListview.GetListItemCount()
         MIstruct.root = New MIstruct(Me, panDraw, Nothing, Nothing)
         For Each mi As jQListItem In m_jQListview.m_items
             MIstruct.root.children.Add(New MIstruct(Me, panDraw, MIstruct.root, mi))
@@ -758,7 +753,6 @@ Public Class UCItemEditor
     Sub CommitItemsToListLisview()
         Dim helpcount As Integer
         Dim i As Integer
-        Dim a As Integer
 
         helpcount = m_jQListview.GetListItemCount()
 
